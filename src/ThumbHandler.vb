@@ -14,11 +14,11 @@ Public Class ThumbHandler
 
     Private Sub PrepareThumbnailFolder()
 
-        If Not FileIO.FileSystem.DirectoryExists(imageDirectory + "\" & ThumbnailFolder) Then
-            FileIO.FileSystem.CreateDirectory(imageDirectory + "\" & ThumbnailFolder)
+        If Not FileIO.FileSystem.DirectoryExists(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder) Then
+            FileIO.FileSystem.CreateDirectory(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder)
         End If
 
-        For Each File As Object In FileIO.FileSystem.GetFiles(imageDirectory + "\" & ThumbnailFolder, FileIO.SearchOption.SearchTopLevelOnly, New String() {imageFile + "*"})
+        For Each File As Object In FileIO.FileSystem.GetFiles(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder, FileIO.SearchOption.SearchTopLevelOnly, New String() {imageFile + "*"})
             FileIO.FileSystem.DeleteFile(File)
         Next
 
@@ -28,15 +28,15 @@ Public Class ThumbHandler
     Private Function GetThumb(ByVal imageWidth As Integer, ByVal imageHeight As Integer, ByVal caching As Boolean) As Image
         Dim ThumbNailImageFile As Object = imageFile & "_w" & imageWidth & "h" & imageHeight & ".jpg"
 
-        If FileIO.FileSystem.FileExists(imageDirectory + "\" & ThumbnailFolder & "\" & ThumbNailImageFile) Then
-            Return Image.FromFile(imageDirectory + "\" & ThumbnailFolder & "\" & ThumbNailImageFile)
+        If FileIO.FileSystem.FileExists(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder & IO.Path.DirectorySeparatorChar & ThumbNailImageFile) Then
+            Return Image.FromFile(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder & IO.Path.DirectorySeparatorChar & ThumbNailImageFile)
         End If
 
         Dim img As Image
         Dim thumb As Image
 
-        If FileIO.FileSystem.FileExists(imageDirectory + "\" + imageFile) Then
-            img = Image.FromFile(imageDirectory + "\" + imageFile)
+        If FileIO.FileSystem.FileExists(imageDirectory + IO.Path.DirectorySeparatorChar + imageFile) Then
+            img = Image.FromFile(imageDirectory + IO.Path.DirectorySeparatorChar + imageFile)
         Else
             Return Nothing
         End If
@@ -51,7 +51,7 @@ Public Class ThumbHandler
         If caching Then
             PrepareThumbnailFolder()
 
-            thumb.Save(imageDirectory + "\" & ThumbnailFolder & "\" & ThumbNailImageFile)
+            thumb.Save(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder & IO.Path.DirectorySeparatorChar & ThumbNailImageFile)
         End If
 
         Return thumb
