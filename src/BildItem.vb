@@ -49,14 +49,14 @@ Public Class BildItem
 
         ' Klassifizieren des Dateityps:
 
-        ThumbnailSource = Right(filename, (filename.Length - System.Web.HttpContext.Current.Server.MapPath(".").Length - 1))
+        ThumbnailSource = Right(filename, (filename.Length - System.Web.HttpContext.Current.Server.MapPath(".").TrimEnd(IO.Path.DirectorySeparatorChar).Length - 1))
         ThumbnailSource = Replace(ThumbnailSource, "\", "/")
 
         If Right(filename, 1) = "\" Then
             ' Unterverzeichnis
 
             Anchorcode = Right(filename, (filename.Length - FileIO.FileSystem.GetParentPath(filename).Length)) 'passender Anchorcode
-            Anchorcode = Replace(Anchorcode, "\", "")
+            Anchorcode = Replace(Anchorcode, "\", "").TrimStart(IO.Path.DirectorySeparatorChar)
             Anchorcode = Me.Gallery.getJavascriptAnchor("setPage(1,'" + ThumbnailSource + "')") & Anchorcode & "</a>"
 
             ' Zellen-Inhalt auf den AnchorCode setzen
