@@ -57,14 +57,14 @@ Public Class BildItem
 
             Anchorcode = Right(filename, (filename.Length - FileIO.FileSystem.GetParentPath(filename).Length)) 'passender Anchorcode
             Anchorcode = Replace(Anchorcode, "\", "").TrimStart(IO.Path.DirectorySeparatorChar)
-            Anchorcode = Me.Gallery.getJavascriptAnchor("setPage(1,'" + ThumbnailSource + "')") & Anchorcode & "</a>"
+            Anchorcode = Me.Gallery.getJavascriptAnchor("setPage(1,'" + Gallery.JsStringEncode(ThumbnailSource) + "')") & System.Web.HttpUtility.HtmlEncode(Anchorcode) & "</a>"
 
             ' Zellen-Inhalt auf den AnchorCode setzen
             Bildinhalt.Text = "<table border=1 cellpadding=0><tr height='" & CStr(Me.Gallery.ThumbHeight) + "'><td width='" & CStr(Me.Gallery.ThumbWidth) + "' align=center valign=middle>" + Anchorcode + "</td></tr></table>"
         Else
             ' Bilddatei
 
-            Anchorcode = Me.Gallery.getJavascriptAnchor("showImg('" + ThumbnailSource + "')") & "<img border=0 src='" & Gallery.ThumbHandlerURL & "?imgURL=" & System.Web.HttpContext.Current.Server.UrlEncode(ThumbnailSource) & "'></a>"
+            Anchorcode = Me.Gallery.getJavascriptAnchor("showImg('" + Gallery.JsStringEncode(ThumbnailSource) + "')") & "<img border=0 src='" & Gallery.ThumbHandlerURL & "?imgURL=" & System.Web.HttpContext.Current.Server.UrlEncode(ThumbnailSource) & "'></a>"
             Bildinhalt.Text = "<table width=100% height=100% border=0 cellpadding=0><tr><td align=center valign=middle>" + Anchorcode + "</td></tr></table>"
         End If
     End Sub

@@ -17,8 +17,8 @@ Public Class Gallery
 
     Private _Columns As Integer = 4
     Private _Rows As Integer = 4
-    Private Shared _ThumbWidth = 125
-    Private Shared _ThumbHeight = 125
+    Private _ThumbWidth = 125
+    Private _ThumbHeight = 125
     Public Shared _PopupWidth = 800
     Public Shared _PopupHeight = 600
     Private _Paging As Boolean = True
@@ -64,19 +64,19 @@ Public Class Gallery
 
     Public Property ThumbWidth() As Integer
         Get
-            Return Gallery._ThumbWidth
+            Return Me._ThumbWidth
         End Get
         Set(ByVal value As Integer)
-            Gallery._ThumbWidth = value
+            Me._ThumbWidth = value
         End Set
     End Property
 
     Public Property ThumbHeight() As Integer
         Get
-            Return Gallery._ThumbHeight
+            Return Me._ThumbHeight
         End Get
         Set(ByVal value As Integer)
-            Gallery._ThumbHeight = value
+            Me._ThumbHeight = value
         End Set
     End Property
 
@@ -203,7 +203,7 @@ Public Class Gallery
             For Each dirName In directories
                 If Not isSystemDirectory(dirName) Then
                     index = index + 1
-                    If (index >= start And index <= ende) Then
+                    If (Not Me.Paging) Or (index >= start And index <= ende) Then
                         l.Add(dirName + "\")
                     End If
                 End If
@@ -298,7 +298,7 @@ Public Class Gallery
         writer.Write("      document.forms[0].submit();")
         writer.Write("  }")
         writer.Write("  function " & Me.ID & "_showImg(img){")
-        writer.Write("      window.open('" & ThumbHandlerURL & "?preview=normal&imgURL=' + encodeURI(img) ,'Detailansicht','width=" & (Gallery._PopupWidth + 40) & ",height=" & (Gallery._PopupHeight + 50) & ",left=20,top=20,resizeable=yes,scrollbars=yes');")
+        writer.Write("      window.open('" & ThumbHandlerURL & "?preview=normal&imgURL=' + encodeURIComponent(img) ,'Detailansicht','width=" & (Gallery._PopupWidth + 40) & ",height=" & (Gallery._PopupHeight + 50) & ",left=20,top=20,resizeable=yes,scrollbars=yes');")
         writer.Write("  }")
         writer.Write("</script>")
 
@@ -314,10 +314,10 @@ Public Class Gallery
 
         ' Hidden-Felder anzeigen
         writer.Write("<input type='hidden' name='" & Me.ID & "_CurrentPage' id='" & Me.ID & "_CurrentPage' value='" & CStr(Me.CurrentPage) & "'>")
-        writer.Write("<input type='hidden' name='" & Me.ID & "_Subdir' id='" & Me.ID & "_Subdir' value='" & System.Web.HttpUtility.HtmlAttributeEncode(System.Web.HttpContext.Current.Server.UrlEncode(Me.Subdir)) & "'>")
+        writer.Write("<input type='hidden' name='" & Me.ID & "_Subdir' id='" & Me.ID & "_Subdir' value='" & System.Web.HttpUtility.HtmlAttributeEncode(Me.Subdir) & "'>")
     End Sub
 
-    Private Shared Function JsStringEncode(ByVal value As String) As String
+    Friend Shared Function JsStringEncode(ByVal value As String) As String
         Dim sb As New System.Text.StringBuilder()
         If value Is Nothing Then Return ""
         For Each c As Char In value

@@ -47,6 +47,7 @@ Public Class ThumbHandler
             scale = imageHeight / img.Height
         End If
         thumb = img.GetThumbnailImage(CInt(img.Width * scale), CInt(img.Height * scale), myCallback, IntPtr.Zero)
+        img.Dispose()
 
         If caching Then
             PrepareThumbnailFolder()
@@ -83,7 +84,10 @@ Public Class ThumbHandler
             response.ContentType = "image/jpeg"
             response.Expires = 3600
 
-            GetThumb(imageWidth, imageHeight, caching).Save(response.OutputStream, System.Drawing.Imaging.ImageFormat.Jpeg)
+            Using thumb = GetThumb(imageWidth, imageHeight, caching)
+                If thumb Is Nothing Then Throw New HttpException(404, "image not found")
+                thumb.Save(response.OutputStream, System.Drawing.Imaging.ImageFormat.Jpeg)
+            End Using
         ElseIf PreviewMode = "normal" Then
 
             '' NORMAL Mode
@@ -126,7 +130,7 @@ Public Class ThumbHandler
    
     Public ReadOnly Property IsReusable() As Boolean Implements IHttpHandler.IsReusable
         Get
-            Return True
+            Return False
         End Get
     End Property
 

@@ -13,6 +13,9 @@ Public Class GalleryTests
         Assert.Equal(3, Text.RegularExpressions.Regex.Matches(html, "<img border=0 src='Lorlero\.WebControls\.ThumbHandler\.aspx\?imgURL=\w\.(jpg|png|gif)'>").Count)
         Assert.Contains("<a href=""javascript:Gallery1_setPage(1,'');"">Gallery1</a>", html)
         Assert.Contains("Page 1 of 2", html)
+        Site.WritePage("photos/Wide.aspx", "ThumbWidth=""200""")
+        Assert.Contains("<td width='200'", Site.GetText("photos/Wide.aspx"))
+        Assert.Contains("<td width='125'", Site.GetText("photos/"))
     End Sub
 
     Private Shared Function Images(ByVal html As String) As String()
@@ -32,11 +35,18 @@ Public Class GalleryTests
         Dim all = Site.GetText("photos/All.aspx")
         Assert.Equal(5, Images(all).Length)
         Assert.DoesNotContain("Page 1 of", all)
+        File.WriteAllText(Path.Combine(Site.Folder, "All.aspx"), File.ReadAllText(Path.Combine(Site.Folder, "photos", "Default.aspx")).Replace("Columns=""2"" Rows=""2""", "Columns=""1"" Rows=""1"" Paging=""false"""))
+        all = Site.GetText("All.aspx")
+        Assert.Contains("setPage(1,'photos/')", all)
+        Assert.Contains("setPage(1,'bin/')", all)
     End Sub
 
     <Fact>
     Public Sub SubdirListsThatFolderAndRefusesParentFolder()
+        Directory.CreateDirectory(Path.Combine(Site.Folder, "photos", "sub", "Tom & Jerry's"))
         Dim html = Site.PostPage("photos/", 1, "sub/").Content.ReadAsStringAsync().Result
+        Assert.Contains("setPage(1,'sub/Tom\u0020\u0026\u0020Jerry\u0027s/');"">Tom &amp; Jerry&#39;s</a>", html)
+        Assert.Contains("name='Gallery1_Subdir' id='Gallery1_Subdir' value='sub/'", html)
         Assert.Equal({"sub%2ff.jpg", "sub%2fg.gif"}, Images(html).OrderBy(Function(n) n))
         Assert.Contains("Gallery1_setPage(1,'');"">Gallery1</a> / <a href=""javascript:Gallery1_setPage(1,'sub/');"">sub</a>", html)
         Dim refused = Site.PostPage("photos/", 1, "sub/../../")

@@ -32,6 +32,10 @@ Public Class ThumbHandlerTests
     Public Sub SizedThumbnailIsNotCached()
         Assert.Equal(New Drawing.Size(100, 60), ThumbSize("imgURL=c.gif&w=100&h=100"))
         Assert.False(File.Exists(Path.Combine(Site.Folder, "photos", "_Thumbs", "c.gif_w100h100.jpg")))
+        ' Requests at the same time, each on a thread of its own, get each their own image and size.
+        Threading.Tasks.Task.WaitAll(Enumerable.Range(0, 12).Select(Function(i) Threading.Tasks.Task.Factory.StartNew(
+            Sub() Assert.Equal(If(i Mod 2 = 0, New Drawing.Size(100, 75), New Drawing.Size(169, 300)), ThumbSize(If(i Mod 2 = 0, "imgURL=a.jpg&w=100&h=100", "imgURL=d.jpg&w=300&h=300"))),
+            Threading.Tasks.TaskCreationOptions.LongRunning)).ToArray())
     End Sub
 
     <Fact>
