@@ -18,7 +18,7 @@ Public Class ThumbHandler
             FileIO.FileSystem.CreateDirectory(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder)
         End If
 
-        For Each File As Object In FileIO.FileSystem.GetFiles(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder, FileIO.SearchOption.SearchTopLevelOnly, New String() {imageFile + "*"})
+        For Each File As String In FileIO.FileSystem.GetFiles(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder, FileIO.SearchOption.SearchTopLevelOnly, New String() {imageFile + "*"})
             FileIO.FileSystem.DeleteFile(File)
         Next
 
@@ -26,7 +26,7 @@ Public Class ThumbHandler
     End Sub
 
     Private Function GetThumb(ByVal imageWidth As Integer, ByVal imageHeight As Integer, ByVal caching As Boolean) As Image
-        Dim ThumbNailImageFile As Object = imageFile & "_w" & imageWidth & "h" & imageHeight & ".jpg"
+        Dim ThumbNailImageFile As String = imageFile & "_w" & imageWidth & "h" & imageHeight & ".jpg"
 
         If FileIO.FileSystem.FileExists(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder & IO.Path.DirectorySeparatorChar & ThumbNailImageFile) Then
             Return Image.FromFile(imageDirectory + IO.Path.DirectorySeparatorChar & ThumbnailFolder & IO.Path.DirectorySeparatorChar & ThumbNailImageFile)
@@ -60,8 +60,7 @@ Public Class ThumbHandler
 
     Public Sub ProcessRequest(ByVal context As HttpContext) Implements IHttpHandler.ProcessRequest
 
-        Dim httpapp As HttpApplication = context.ApplicationInstance
-        Dim request As Object = context.Request
+        Dim request As HttpRequest = context.Request
 
         Dim response As HttpResponse = context.Response
 
@@ -74,12 +73,12 @@ Public Class ThumbHandler
         imageDirectory = System.IO.Path.GetDirectoryName(context.Server.MapPath(imgURL))
         imageFile = System.IO.Path.GetFileName(context.Server.MapPath(imgURL))
 
-        Dim PreviewMode As Object = request("preview")
+        Dim PreviewMode As String = request("preview")
 
         If PreviewMode = "" Then
             Dim caching As Boolean = True
-            If request("w") = "" Then imageWidth = 125 Else imageWidth = CInt(CLng(request("w"))) : caching = False
-            If request("h") = "" Then imageHeight = 125 Else imageHeight = CInt(CLng(request("h"))) : caching = False
+            If request("w") = "" Then imageWidth = 125 Else imageWidth = CInt(request("w")) : caching = False
+            If request("h") = "" Then imageHeight = 125 Else imageHeight = CInt(request("h")) : caching = False
 
             response.ContentType = "image/jpeg"
             response.Expires = 3600
