@@ -17,10 +17,10 @@ Public Class Gallery
 
     Private _Columns As Integer = 4
     Private _Rows As Integer = 4
-    Private _ThumbWidth = 125
-    Private _ThumbHeight = 125
-    Public Shared _PopupWidth = 800
-    Public Shared _PopupHeight = 600
+    Private _ThumbWidth As Integer = defaultWidth
+    Private _ThumbHeight As Integer = defaultHeight
+    Public Shared _PopupWidth As Integer = defaultPopupWidth
+    Public Shared _PopupHeight As Integer = defaultPopupHeight
     Private _Paging As Boolean = True
     Private _Subdirectories As Boolean = True
     Private Shared _Language As LanguageType = LanguageType.en

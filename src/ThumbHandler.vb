@@ -6,7 +6,7 @@ Imports System.Drawing
 Public Class ThumbHandler
     Implements System.Web.IHttpHandler
 
-    Dim ThumbnailFolder = "_Thumbs"
+    Private ThumbnailFolder As String = Gallery.ThumbnailFolder
     Private imageDirectory As String
     Private imageFile As String
     Private imageHeight As Integer
@@ -77,8 +77,8 @@ Public Class ThumbHandler
 
         If PreviewMode = "" Then
             Dim caching As Boolean = True
-            If request("w") = "" Then imageWidth = 125 Else imageWidth = CInt(request("w")) : caching = False
-            If request("h") = "" Then imageHeight = 125 Else imageHeight = CInt(request("h")) : caching = False
+            If request("w") = "" Then imageWidth = Gallery.defaultWidth Else imageWidth = CInt(request("w")) : caching = False
+            If request("h") = "" Then imageHeight = Gallery.defaultHeight Else imageHeight = CInt(request("h")) : caching = False
 
             response.ContentType = "image/jpeg"
             response.Expires = 3600
