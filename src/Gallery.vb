@@ -163,9 +163,9 @@ Public Class Gallery
     End Sub
 
     Public Sub InitHeaderLabel()
-        Dim dig = Me.ID + "/" + Me.Subdir
-        If Right(dig, 1) = "/" Then dig = Left(dig, dig.Length - 1)
-        Dim Path = Split(dig, "/")
+        Dim fullPath = Me.ID + "/" + Me.Subdir
+        If Right(fullPath, 1) = "/" Then fullPath = Left(fullPath, fullPath.Length - 1)
+        Dim Path = Split(fullPath, "/")
 
         Dim shortPath = ""
         Dim val
@@ -212,15 +212,15 @@ Public Class Gallery
 
         ' only these image file types are shown in the gallery
 
-        Dim exclude(5) As String
-        exclude(0) = "*.jpg"
-        exclude(1) = "*.gif"
-        exclude(2) = "*.bmp"
-        exclude(3) = "*.tif"
-        exclude(4) = "*.tiff"
-        exclude(5) = "*.png"
+        Dim imageTypes(5) As String
+        imageTypes(0) = "*.jpg"
+        imageTypes(1) = "*.gif"
+        imageTypes(2) = "*.bmp"
+        imageTypes(3) = "*.tif"
+        imageTypes(4) = "*.tiff"
+        imageTypes(5) = "*.png"
 
-        Dim files = FileIO.FileSystem.GetFiles(Me.Directory, FileIO.SearchOption.SearchTopLevelOnly, exclude)
+        Dim files = FileIO.FileSystem.GetFiles(Me.Directory, FileIO.SearchOption.SearchTopLevelOnly, imageTypes)
 
         For Each fileName In files
             index = index + 1
@@ -246,11 +246,11 @@ Public Class Gallery
             End If
 
             Dim lastpage, endImg As Integer
-            Dim dig = Me.TotalImages
+            Dim remainingImages = Me.TotalImages
             lastpage = 0
-            While dig > 0
+            While remainingImages > 0
                 lastpage = lastpage + 1
-                dig = dig - Me.ThumbNumber
+                remainingImages = remainingImages - Me.ThumbNumber
             End While
             If (lastpage = 0) Then lastpage = 1
 
