@@ -69,7 +69,7 @@ Public Class BildItem
         End If
     End Sub
 
-    Public Sub New(ByVal g As Gallery)
+    Public Sub New(ByRef g As Gallery)
         Me.Gallery = g
     End Sub
 End Class

@@ -6,7 +6,7 @@ Imports System.Drawing
 Public Class ThumbHandler
     Implements System.Web.IHttpHandler
 
-    Private ThumbnailFolder As String = Gallery.ThumbnailFolder
+    Dim ThumbnailFolder = "_Thumbs"
     Private imageDirectory As String
     Private imageFile As String
     Private imageHeight As Integer
